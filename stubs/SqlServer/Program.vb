@@ -294,7 +294,7 @@ Module Program
             Next
         Catch ex As Exception When TypeOf ex Is PostgresException OrElse TypeOf ex Is FormatException
             If results.Count = 0 Then results.Add(New Result)
-            results(results.Count - 1).Error = ex.Message
+            results(results.Count - 1).Error = If(TypeOf ex Is PostgresException, CType(ex, PostgresException).MessageText, ex.Message)
         End Try
         Return results
     End Function

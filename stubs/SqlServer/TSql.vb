@@ -10,7 +10,7 @@ Module TSql
     ''' <summary>
     ''' Splits a batch into PostgreSQL statements. T-SQL needs no semicolon between statements, so a
     ''' statement keyword at the outer level starts a new one, except a SELECT that follows a set
-    ''' operator or belongs to an INSERT or CREATE.
+    ''' operator or belongs to an INSERT without VALUES or a CREATE.
     ''' </summary>
     Public Function Translate(ByVal sql As String) As List(Of String)
         Dim statements As New List(Of String)
@@ -20,6 +20,7 @@ Module TSql
         Dim limits As New Dictionary(Of Integer, String)
         Dim depth As Integer = 0
         Dim first As String = "", previous As String = ""
+        Dim values As Boolean = False
         Dim flush = Sub()
                         If limits.ContainsKey(0) Then current.Add(" LIMIT " & limits(0))
                         limits.Clear()
@@ -28,6 +29,7 @@ Module TSql
                         current.Clear()
                         first = ""
                         previous = ""
+                        values = False
                     End Sub
         Dim i As Integer = 0
         While i < tokens.Count
@@ -43,10 +45,11 @@ Module TSql
                 Continue While
             End If
             If depth = 0 AndAlso first <> "" AndAlso StatementStarts.Contains(word) AndAlso previous <> "ON" AndAlso
-               Not (word = "SELECT" AndAlso (SetOperators.Contains(previous) OrElse first = "INSERT" OrElse first = "CREATE")) Then
+               Not (word = "SELECT" AndAlso (SetOperators.Contains(previous) OrElse (first = "INSERT" AndAlso Not values) OrElse first = "CREATE")) Then
                 flush()
             End If
             If first = "" Then first = word
+            If depth = 0 AndAlso word = "VALUES" Then values = True
             previous = word
             Dim nextWord As String = NextToken(tokens, i)
             If token.StartsWith("N'") OrElse token.StartsWith("n'") Then
