@@ -23,7 +23,7 @@ prepare() {
     su postgres -c "createdb -O norlador norlador"
     schema=(db/schema.sql)
   fi
-  dotnet build -v q -nologo stubs/SqlServer >/dev/null
+  dotnet build -v q -nologo stubs/SqlServer
   if ! (echo > /dev/tcp/127.0.0.1/1433) 2>/dev/null; then
     nohup dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll "$postgres" 1433 "${schema[@]}" > .run/sqlserver.log 2>&1 &
     echo "sqlserver $!" >> .run/started
