@@ -2,7 +2,7 @@ Public Class ServiceTests
     Private ReadOnly folder As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName
 
     Private Function Start(ByVal program As String, ByVal arguments As String, ByVal variable As String, ByVal value As String) As Process
-        Dim info As New ProcessStartInfo(program, arguments) With {.UseShellExecute = False}
+        Dim info As New ProcessStartInfo(program, arguments) With {.UseShellExecute = False, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
         Dim stubs As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../stubs"))
         info.EnvironmentVariables("PATH") = stubs & ":" & info.EnvironmentVariables("PATH")
         info.EnvironmentVariables(variable) = value
