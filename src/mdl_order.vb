@@ -7,14 +7,14 @@ Module mdl_order
     Public Shift_Mode As ShiftMode = ShiftMode.POS_SHift
     Sub RestartService()
         Dim sc As New ServiceProcess.ServiceController("Grapes Central Printing Service")
-        ' When the service is stopped or stopping it is only started. Otherwise it is stopped,
-        ' then started again after a fixed 3000 ms pause rather than a wait for the Stopped
-        ' status.
+        ' When the service is stopped or stopping it is only started, once it reports Stopped.
+        ' Otherwise it is stopped, then started again once it reports Stopped.
         If sc.Status.Equals(ServiceProcess.ServiceControllerStatus.Stopped) Or sc.Status.Equals(ServiceProcess.ServiceControllerStatus.StopPending) Then
+            sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
             sc.Start()
         Else
             sc.[Stop]()
-            Threading.Thread.Sleep(3000)
+            sc.WaitForStatus(ServiceProcess.ServiceControllerStatus.Stopped)
             sc.Start()
         End If
     End Sub
@@ -39,7 +39,7 @@ Module mdl_order
 
     ''' <summary>
     ''' Reuses the caller's command, and so its connection and transaction. Errors are reported and
-    ''' swallowed without a rollback, and the caller carries on.
+    ''' thrown on to the caller, which rolls back.
     ''' </summary>
     Public Sub udpate_order_status(ByVal cmd As SqlClient.SqlCommand, ByVal job_order_id As Integer, ByVal branch_master_id As Integer, ByVal st As Call_centre_order_status, Optional ByVal emp_id As Integer = 0)
         Try
@@ -53,6 +53,7 @@ Module mdl_order
             cmd.ExecuteNonQuery()
         Catch ex As Exception
             Msgbox(ex.StackTrace.ToString, EventLogEntryType.Error)
+            Throw
         End Try
     End Sub
     Public Function Get_update_pos_job_order_master() As String
@@ -201,16 +202,16 @@ Module mdl_order
     Public Function get_update_pos_book_master() As String
         ' Existence is tested on book_master_id alone, across all branches and companies.
         get_update_pos_book_master += "declare @check int ; set @check = (select count(book_master_id) from pos_book_master where book_master_id=@book_master_id);"
-        ' New ids are 'L' followed by the table's row count plus one. Example: 57 bookings give
-        ' 'L58'.
-        get_update_pos_book_master += "if @check = 0   begin   set @book_master_id = N'L' + convert(varchar(50),((SELECT count(*) from pos_book_master )+1)) "
+        ' New ids are 'L' followed by the table's row count plus one, or the next number after it
+        ' that no booking holds yet. Example: 57 bookings give 'L58', or 'L59' if 'L58' is taken.
+        get_update_pos_book_master += "if @check = 0   begin   declare @next int ; set @next = (SELECT count(*) from pos_book_master )+1 ; while exists (select book_master_id from pos_book_master where book_master_id = N'L' + convert(varchar(50),@next)) set @next = @next + 1 ; set @book_master_id = N'L' + convert(varchar(50),@next) "
         get_update_pos_book_master += "insert into pos_book_master (book_master_id,customer_id,from_date,to_date,section_component_id,company_master_id, branch_master_id,emp_id,guest_count,modifiy_date)  values (@book_master_id, @customer_id,@from_date,@to_date,@section_component_id,@company_master_id ,@branch_master_id,@emp_id,@guest_count,( getdate()));  end  "
         get_update_pos_book_master += "if @check > 0   begin   update pos_book_master set customer_id=@customer_id,from_date=@from_date,to_date=@to_date, section_component_id=@section_component_id,company_master_id=@company_master_id,branch_master_id=@branch_master_id ,emp_id=@emp_id,guest_count=@guest_count,modifiy_date=(getdate())  where book_master_id=@book_master_id;  end  "
     End Function
     ''' <summary>
     ''' Saves one booking row and links it to the order. The command must already carry the
     ''' transaction, because this method never sets cmd.Transaction. Errors roll back the caller's
-    ''' transaction and are swallowed, so the caller must not commit afterwards.
+    ''' transaction and are thrown on to the caller.
     ''' </summary>
     Public Sub update_pos_book_master(ByVal transaction As SqlClient.SqlTransaction, ByVal cmd As SqlClient.SqlCommand, ByVal dr As DataRow, ByVal job_order_id As Integer)
         Try
@@ -274,6 +275,7 @@ Module mdl_order
         Catch ex As Exception
             transaction.Rollback()
             Msgbox(ex.Message, System.Diagnostics.EventLogEntryType.Error)
+            Throw
         End Try
     End Sub
 
@@ -319,8 +321,7 @@ Module mdl_order
     ''' <summary>
     ''' Saves one order line, then inserts its modifiers whose status is "new". It expects cmd to be
     ''' bound to the caller's connection and transaction already. On any error it rolls back that
-    ''' transaction and swallows the exception, so the caller must not commit or reuse the
-    ''' transaction afterwards, because a completed SqlTransaction throws on Commit.
+    ''' transaction and throws the exception on to the caller.
     ''' </summary>
     Public Sub update_pos_job_order_tran(ByVal transaction As SqlClient.SqlTransaction, ByVal cmd As SqlClient.SqlCommand, ByVal dr As DataRow, ByVal job_order_id As Integer, ByVal dst_job_order As DataSet, ByVal tran_mode As pos_job_order_type_id, Optional ByVal original_invoice As Original_invoice_details = Nothing, Optional ByVal Is_Split_Order As Boolean = False)
         Try
@@ -474,11 +475,12 @@ Module mdl_order
         Catch ex As Exception
             transaction.Rollback()
             Msgbox(ex.Message, System.Diagnostics.EventLogEntryType.Error)
+            Throw
         End Try
     End Sub
     ''' <summary>
     ''' Saves one payment row. For credit settlements it also saves a credit record, and it always
-    ''' marks the order Paid. It has the same rollback-and-swallow behaviour as the other savers.
+    ''' marks the order Paid. It has the same rollback-and-throw behaviour as the other savers.
     ''' </summary>
     Public Sub update_pos_job_order_payment(ByVal transaction As SqlClient.SqlTransaction, ByVal cmd As SqlClient.SqlCommand, ByVal job_order_id As Integer, ByVal dr As DataRow, ByVal job_order_ref As String, ByVal open_drawer_master_id As Integer, Optional ByVal Re_settle As Boolean = False)
         Try
@@ -587,12 +589,12 @@ Module mdl_order
 
             End If
             ' Every payment save, credit or not, sets the order status to Paid.
-            ' udpate_order_status clears cmd's parameters and does not roll back on its own
-            ' errors, so a failure there leaves this transaction open.
+            ' udpate_order_status clears cmd's parameters, and its errors reach the Catch below.
             udpate_order_status(cmd, job_order_id, dr.Item("branch_master_id"), Call_centre_order_status.Paid)
         Catch ex As Exception
             transaction.Rollback()
             Msgbox(ex.Message, System.Diagnostics.EventLogEntryType.Error)
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -661,6 +663,7 @@ Module mdl_order
         Catch ex As Exception
             transaction.Rollback()
             Msgbox(ex.Message, System.Diagnostics.EventLogEntryType.Error)
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -677,6 +680,7 @@ Module mdl_order
         Catch ex As Exception
             transaction.Rollback()
             Msgbox(ex.Message, System.Diagnostics.EventLogEntryType.Error)
+            Throw
         End Try
 
     End Sub
@@ -696,6 +700,7 @@ Module mdl_order
             ' Here the message comes before the rollback, the reverse of the other savers.
             Msgbox(ex.Message, System.Diagnostics.EventLogEntryType.Error)
             transaction.Rollback()
+            Throw
         End Try
 
     End Sub

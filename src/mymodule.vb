@@ -207,12 +207,15 @@ Module mymodule
             _cmd.Parameters.Add("@sys_pos_id", pos_id)
             _cmd.Parameters.Add("@value", 0)
             _cmd.Parameters.Add("@sys_parameter_id", sys_parameter_id)
-            _cmd.ExecuteNonQuery()
-            ' Empties every SqlClient pool in the process, so the next connection is opened fresh.
-            SqlConnection.ClearAllPools()
-            _connection.Close()
-            _connection.Dispose()
-            _cmd.Dispose()
+            Try
+                _cmd.ExecuteNonQuery()
+            Finally
+                ' Empties every SqlClient pool in the process, so the next connection is opened fresh.
+                SqlConnection.ClearAllPools()
+                _connection.Close()
+                _connection.Dispose()
+                _cmd.Dispose()
+            End Try
         End If
     End Sub
     Public Sub Add_new_branch_parameter(ByVal sys_parameter_id As Integer)
@@ -227,11 +230,14 @@ Module mymodule
             _cmd.Parameters.Add("@company_master_id", code.Kitchen_Printing_Settings.Company_master_id)
             _cmd.Parameters.Add("@value", 0)
             _cmd.Parameters.Add("@sys_parameter_id", sys_parameter_id)
-            _cmd.ExecuteNonQuery()
-            SqlConnection.ClearAllPools()
-            _connection.Close()
-            _connection.Dispose()
-            _cmd.Dispose()
+            Try
+                _cmd.ExecuteNonQuery()
+            Finally
+                SqlConnection.ClearAllPools()
+                _connection.Close()
+                _connection.Dispose()
+                _cmd.Dispose()
+            End Try
         End If
     End Sub
     Public Function get_pos_parameter(ByVal parameter As String) As Object
@@ -253,9 +259,12 @@ Module mymodule
                 code.Msgbox("Please ,set system parameter value for " & parameter.ToString, EventLogEntryType.Information)
             End If
 
-            ' The new row goes only to the database. branch_parameters is not updated, so each
-            ' call for the same id inserts again until the set is reloaded.
+            ' The new row goes to the database and to branch_parameters, so a later call for the
+            ' same id finds it and inserts nothing.
             Add_new_branch_parameter(parameter)
+            Dim _new As DataRow = branch_parameters.Tables(0).Rows.Add()
+            _new.Item("sys_parameter_id") = CInt(parameter)
+            _new.Item("value") = 0
             ' The fallback row holds "0" in a string-typed "value" column, the same value a new
             ' database row gets.
             Dim _dst As New DataTable
@@ -284,6 +293,10 @@ Module mymodule
             End If
 
             Add_new_pos_parameter(parameter)
+            Dim _new As DataRow = sys_pos_parameters.Tables(0).Rows.Add()
+            _new.Item("sys_parameter_id") = CInt(parameter)
+            _new.Item("sys_pos_id") = pos_id
+            _new.Item("value") = 0
             Dim _dst As New DataTable
             _dst.Columns.Add("value")
             _dst.Rows.Add(0)
@@ -427,11 +440,11 @@ Module mymodule
         Pfile = FreeFile()
         FileOpen(1, "c:\escapes.txt", OpenMode.Output)
         ' ESC p is the ESC/POS drawer-kick command. The bytes are written to a file, which is then
-        ' handed to the Windows print command.
+        ' handed to the Windows print command for the cashier printer.
         PrintLine(1, Chr(27) & "p" & Chr(0))
         FileClose(1)
         Dim sCommand As String
-        sCommand = "print /d:" & " c:\escapes.txt"
+        sCommand = "print /d:" & get_parameter(BranchParameters.Cashier_Printer_Name)(0).Item("value") & " c:\escapes.txt"
         Shell(sCommand)
 
     End Sub
@@ -451,11 +464,14 @@ Module mymodule
         _cmd.Parameters.Add("@call_status", call_status)
         _cmd.Parameters.Add("@extension", extension)
         _cmd.Parameters.Add("@emp_id", emp_id)
-        _cmd.ExecuteNonQuery()
-        SqlConnection.ClearAllPools()
-        _con.Close()
-        _con.Dispose()
-        _cmd.Dispose()
+        Try
+            _cmd.ExecuteNonQuery()
+        Finally
+            SqlConnection.ClearAllPools()
+            _con.Close()
+            _con.Dispose()
+            _cmd.Dispose()
+        End Try
     End Sub
 
 End Module

@@ -25,7 +25,7 @@ Public Class ServiceTests
 
         Assert.True(install.WaitForExit(60000) AndAlso install.ExitCode = 0)
         Assert.True(Wait_For(Function() File.Exists(log)))
-        Assert.Equal("/k SC failure NorlaDor reset= 0 actions= restart/0/restart/0/restart/0", File.ReadAllText(log).Trim())
+        Assert.Equal("/c SC failure NorlaDor reset= 0 actions= restart/0/restart/0/restart/0", File.ReadAllText(log).Trim())
     End Sub
 
     <Fact>
