@@ -2,7 +2,7 @@ Module conn
     ''' <summary>
     ''' Opens a new connection to the branch database named "branch" in App.config. When it can't
     ''' be opened the error is logged and the connection comes back closed, so callers test
-    ''' State = 1 before they use it, and close and dispose it afterwards.
+    ''' State = ConnectionState.Open before they use it, and close and dispose it afterwards.
     ''' </summary>
     Public Function Get_Connection() As SqlClient.SqlConnection
         Dim _connection As New SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("branch").ConnectionString)

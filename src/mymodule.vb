@@ -195,9 +195,8 @@ Module mymodule
     Public Sub Add_new_pos_parameter(ByVal sys_parameter_id As Integer)
 
         Dim _connection As SqlConnection = conn.Get_Connection
-        ' State 1 is ConnectionState.Open. When the connection is not open, nothing is inserted
-        ' and no error is raised.
-        If _connection.State = 1 Then
+        ' When the connection is not open, nothing is inserted and no error is raised.
+        If _connection.State = ConnectionState.Open Then
             Dim _string As String = "insert into sys_pos_parameter_value ( branch_master_id, company_master_id, sys_pos_id, sys_parameter_id, value) values  ( @branch_master_id, @company_master_id, @sys_pos_id, @sys_parameter_id, @value) "
             Dim _cmd As New SqlClient.SqlCommand(_string, _connection)
 
@@ -221,7 +220,7 @@ Module mymodule
     Public Sub Add_new_branch_parameter(ByVal sys_parameter_id As Integer)
 
         Dim _connection As SqlConnection = conn.Get_Connection
-        If _connection.State = 1 Then
+        If _connection.State = ConnectionState.Open Then
             Dim _string As String = "insert into sys_parameter_value ( branch_master_id, company_master_id,  sys_parameter_id, value) values  ( @branch_master_id, @company_master_id,  @sys_parameter_id, @value) "
             Dim _cmd As New SqlClient.SqlCommand(_string, _connection)
 
