@@ -60,10 +60,9 @@ Imports System.Configuration.Install
     Private Sub ProjectInstaller_AfterInstall(ByVal sender As Object, ByVal e As InstallEventArgs) Handles Me.AfterInstall
         Dim sc As New Process
         sc.StartInfo.FileName = "cmd.exe"
-        Dim ServiceName As String = ServiceInstaller1.ServiceName
         ' Three restart actions with 0 ms delay, so the service restarts at once after each
         ' failure; later failures repeat the last action. /c closes cmd once sc ends.
-        sc.StartInfo.Arguments = " /c SC failure """ & ServiceName & """ reset= 0 actions= restart/0/restart/0/restart/0"
+        sc.StartInfo.Arguments = " /c SC failure """ & ServiceInstaller1.ServiceName & """ reset= 0 actions= restart/0/restart/0/restart/0"
         sc.StartInfo.Verb = "runas"
         sc.StartInfo.CreateNoWindow = True
         sc.StartInfo.UseShellExecute = False

@@ -52,7 +52,7 @@ Module mdl_order
             cmd.Parameters.Add("@emp_id", emp_id)
             cmd.ExecuteNonQuery()
         Catch ex As Exception
-            Msgbox(ex.StackTrace.ToString, EventLogEntryType.Error)
+            Msgbox(ex.StackTrace, EventLogEntryType.Error)
             Throw
         End Try
     End Sub
@@ -225,7 +225,7 @@ Module mdl_order
             cmd.Parameters.Add(book_master_id)
             ' "new" rows send '0', so the batch takes the insert path and replaces it with a
             ' generated id, as long as no booking already has id '0'. The comparison ignores case.
-            If dr.Item("status").ToString.ToLower = "new".ToLower Then
+            If dr.Item("status").ToString.ToLower = "new" Then
                 cmd.Parameters("@book_master_id").Value = "0"
             Else
                 cmd.Parameters("@book_master_id").Value = dr.Item("book_master_id")
@@ -416,8 +416,7 @@ Module mdl_order
             For Each dr_modifier As DataRow In drs_modifiers
                 ' Only modifiers marked "new" are sent; modifiers already stored are left as they
                 ' are.
-                If dr_modifier.Item("status").ToString.ToLower = "New".ToLower Then
-                    cmd.CommandType = CommandType.Text
+                If dr_modifier.Item("status").ToString.ToLower = "new" Then
                     cmd.Parameters.Clear()
                     cmd.CommandText = "update_pos_job_order_modifiers"
                     cmd.CommandType = CommandType.StoredProcedure
@@ -491,7 +490,7 @@ Module mdl_order
             job_payment_id.Direction = ParameterDirection.InputOutput
             cmd.Parameters.Add(job_payment_id)
             ' "new" rows send 0 for the payment id. Other rows send their stored id.
-            If dr.Item("status").ToString.ToLower = "new".ToLower Then
+            If dr.Item("status").ToString.ToLower = "new" Then
                 cmd.Parameters("@job_payment_id").Value = 0
             Else
                 cmd.Parameters("@job_payment_id").Value = dr.Item("job_payment_id")
@@ -622,9 +621,7 @@ Module mdl_order
             cmd.Parameters.Add(new_ref)
             cmd.Parameters("@new_doc_ref").Value = ""
             cmd.ExecuteNonQuery()
-            Dim new_doc_ref As String
-            new_doc_ref = cmd.Parameters("@new_doc_ref").Value
-            Return new_doc_ref
+            Return cmd.Parameters("@new_doc_ref").Value
         Catch ex As Exception
             transaction.Rollback()
             Msgbox(ex.Message, System.Diagnostics.EventLogEntryType.Error)

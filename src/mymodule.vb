@@ -118,20 +118,18 @@ Module mymodule
     ''' </summary>
     Public Function GetTime(ByVal vl As String) As Integer
         Dim _array() As String = vl.Split(":")
-        Dim _total As Integer = CInt(_array(0)) * 60 + CInt(_array(1))
-        Return _total
+        Return CInt(_array(0)) * 60 + CInt(_array(1))
     End Function
     ''' <summary>
     ''' Inverse of GetTime, going through hours rounded to two decimals. 150 gives "2.50", and ".50"
     ''' * 60 then gives "2:30". Minutes are not zero-padded, so 125 gives "2:5".
     ''' </summary>
     Public Function SetTime(ByVal vl As Integer) As String
-        Dim u As String = Format(CDec(vl / 60), "0.00").ToString()
+        Dim u As String = Format(CDec(vl / 60), "0.00")
         Dim hour, minute As Integer
-        If u.ToString.Contains(".") Then
+        If u.Contains(".") Then
             Dim _pos As Integer = u.IndexOf(".")
-            hour = u.ToString().Substring(0, _pos)
-            Dim _length As Integer = u.Length
+            hour = u.Substring(0, _pos)
 
 
             minute = u.Replace(hour & ".", "")
@@ -143,8 +141,7 @@ Module mymodule
         End If
 
 
-        Dim v As String = hour & ":" & minute
-        Return v
+        Return hour & ":" & minute
     End Function
 
     Public Property Sales_Date As String
@@ -269,7 +266,6 @@ Module mymodule
             Dim _dst As New DataTable
             _dst.Columns.Add("value")
             _dst.Rows.Add(0)
-            _row = Nothing
             Return _dst.Select
 
         End If
@@ -363,7 +359,7 @@ Module mymodule
             Dim mystring() As String = var_string.Split(".")
             ' With a "." decimal separator the "0.000" format always gives three digits here, so
             ' the branch below always runs.
-            Dim length As String = mystring(1).Length
+            Dim length As Integer = mystring(1).Length
             If length > 2 Then
                 ' Var holds the value in thousandths, so Var Mod 10 is the third decimal digit.
                 ' Negative values give a negative remainder, match no branch and keep their three
