@@ -543,10 +543,10 @@ Module mdl_order
                 cmd.Parameters.Clear()
                 cmd.CommandText = "update_pos_job_order_credit_payment"
                 cmd.CommandType = CommandType.StoredProcedure
-                Dim job_order_id10 As New SqlClient.SqlParameter("@job_order_id", job_order_id)
-                cmd.Parameters.Add(job_order_id10)
-                Dim job_payment_id42 As New SqlClient.SqlParameter("@job_payment_id", job_payment_id_value)
-                cmd.Parameters.Add(job_payment_id42)
+                Dim job_order_id2 As New SqlClient.SqlParameter("@job_order_id", job_order_id)
+                cmd.Parameters.Add(job_order_id2)
+                Dim job_payment_id1 As New SqlClient.SqlParameter("@job_payment_id", job_payment_id_value)
+                cmd.Parameters.Add(job_payment_id1)
                 Dim assign_to As New SqlClient.SqlParameter("@assign_to", dr.Item("assign_to"))
                 cmd.Parameters.Add(assign_to)
                 Dim pos_job_order_type_id1 As New SqlClient.SqlParameter("@pos_job_order_type_id", dr.Item("pos_job_order_type_id"))
@@ -555,8 +555,8 @@ Module mdl_order
                 cmd.Parameters.Add(voucher_no)
                 Dim net_amt2 As New SqlClient.SqlParameter("@net_amt", dr.Item("net_amt"))
                 cmd.Parameters.Add(net_amt2)
-                Dim emp_id5 As New SqlClient.SqlParameter("@emp_id", login_emp_id)
-                cmd.Parameters.Add(emp_id5)
+                Dim emp_id1 As New SqlClient.SqlParameter("@emp_id", login_emp_id)
+                cmd.Parameters.Add(emp_id1)
                 ' The creditor depends on the settle type: customer_id for Room_service,
                 ' employee_id (the alias from the payment load query) for staff, customer_id plus
                 ' card_ref for Visa_Master_guest, and 0 otherwise. Only the Visa_Master_guest case
@@ -579,10 +579,10 @@ Module mdl_order
                         cmd.Parameters.Add(creditor_id)
                 End Select
 
-                Dim branch_master_id33c As New SqlClient.SqlParameter("@branch_master_id", dr.Item("branch_master_id"))
-                cmd.Parameters.Add(branch_master_id33c)
-                Dim company_master_id33c As New SqlClient.SqlParameter("@company_master_id", dr.Item("company_master_id"))
-                cmd.Parameters.Add(company_master_id33c)
+                Dim branch_master_id1 As New SqlClient.SqlParameter("@branch_master_id", dr.Item("branch_master_id"))
+                cmd.Parameters.Add(branch_master_id1)
+                Dim company_master_id1 As New SqlClient.SqlParameter("@company_master_id", dr.Item("company_master_id"))
+                cmd.Parameters.Add(company_master_id1)
                 cmd.ExecuteNonQuery()
 
 
